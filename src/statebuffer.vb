@@ -7,7 +7,7 @@ Public Class StateObject
     ''' <summary>
     ''' VB gives the upper bound here, so this array holds 4097 bytes, one more than BufferSize.
     ''' </summary>
-    Public buffer(4096) As Byte
+    Public buffer(BufferSize) As Byte
     Public sb As New StringBuilder 
 End Class
 Public Class SocketBuffer
